@@ -88,7 +88,7 @@ Public BypassSLL As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\S
 Public emailErrorFolder As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\email", "emailErrorFolder", Nothing)
 Public EWSversion As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\email", "EWSversion", Nothing)
 
-Public ImportBetweenEmail As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "ReplyForward", Nothing)
+Public ImportBetweenEmail As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "ImportBetweenEmail", Nothing)
 ''' <summary>
 ''' A missing value becomes DateTime.MinValue. A stored string is parsed with the current culture,
 ''' so the same text can parse differently, or fail, on a machine with other regional settings.

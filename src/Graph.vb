@@ -120,6 +120,21 @@ Public Class Graph
                         End Try
                     End If
 
+                    Globals.MailUID = thisMail.Id
+                    If Globals.DownloadOption <> "Attachments only" Then
+                        Try
+                            ' The mail is converted to the body PDF that the merge lists.
+                            Globals.TMPUIDfolder = Left(System.Guid.NewGuid.ToString(), 10)
+                            My.Computer.FileSystem.CreateDirectory(Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder)
+                            Dim ConvertEmlStream As Stream = Await Globals.GraphServiceClient.Users(Globals.SharedMailboxEmail).Messages(thisMail.Id).Content.GetAsync()
+                            Using outputFileStream As FileStream = New FileStream(Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder & "\mail.eml", FileMode.Create)
+                                ConvertEmlStream.CopyTo(outputFileStream)
+                            End Using
+                            EML2pdf(Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder & "\mail.eml", Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder)
+                        Catch ex As Exception
+                            WriteToLogFile("ERROR:" & ex.Message)
+                        End Try
+                    End If
 
                     Dim attachm As Microsoft.Graph.Models.AttachmentCollectionResponse = Await Globals.GraphServiceClient.Users(Globals.SharedMailboxEmail).Messages(thisMail.Id).Attachments.GetAsync()
                     Dim GraphattachmentFiles = attachm.Value
@@ -144,7 +159,12 @@ Public Class Graph
                                 ' be merged afterwards.
                                 attachmentPath = Globals.eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(Graphattachment.Name)
                                 My.Computer.FileSystem.CreateDirectory(Globals.eMailAttachmentPath & "TMP")
-                                If attachmentPath.Contains(UCase(".TIF")) Then
+                            End If
+                            Globals.SuccessMail = "1"
+                            WriteToLogFile("Save correct attachment file to " & attachmentPath)
+                            System.IO.File.WriteAllBytes(attachmentPath, DirectCast(Graphattachment, FileAttachment).ContentBytes)
+                            If Globals.DownloadOption <> "Attachments only" Then
+                                If UCase(attachmentPath).Contains(".TIF") Then
                                     WriteToLogFile("Try to convert TIF to PDF")
                                     attachmentPath = TIF2PDF.i(attachmentPath)
                                 End If
@@ -152,9 +172,6 @@ Public Class Graph
                                 ' handed to the merge.
                                 remark.Add(attachmentPath)
                             End If
-                            Globals.SuccessMail = "1"
-                            WriteToLogFile("Save correct attachment file to " & attachmentPath)
-                            System.IO.File.WriteAllBytes(attachmentPath, DirectCast(Graphattachment, FileAttachment).ContentBytes)
                             SharedSubs.CreateMailIndexFile(attachmentPath)
                             WriteToLogFile("Add files to list of OK attachments")
                             c.Items.Add(New AttachmentItem(Graphattachment.Name, Globals.AttachmentFileStatusOK))

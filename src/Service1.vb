@@ -120,7 +120,11 @@ Public Class Service1
                     Else
                         WriteToLogFile("eMailType = Graph")
 
+                        ReadyForNextRow = "0"
                         Graph.DownloadGraphMailAsync()
+                        Do Until ReadyForNextRow = "1"
+                            Threading.Thread.Sleep(100)
+                        Loop
 
                     End If
                 End If
@@ -556,15 +560,6 @@ Public Class Service1
                                     Else
                                         My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                         myAttachmentFile = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID & m.SafeFileName
-                                        'check if attachment is TIFF if so convert to PDF
-                                        If myAttachmentFile.Contains(UCase(".TIF")) Then
-                                            WriteToLogFile("Try to convert TIF to PDF")
-                                            myAttachmentFile = TIF2PDF.i(myAttachmentFile)
-
-                                        End If
-                                        'fill arraylist with attachment files for merging
-                                        myAttachmentfiles.Add(myAttachmentFile)
-
                                     End If
                                     SuccessMail = "1"
 
@@ -574,6 +569,18 @@ Public Class Service1
 
 
                                     m.Save(myAttachmentFile)
+
+                                    If DownloadOption <> "Attachments only" Then
+                                        'check if attachment is TIFF if so convert to PDF
+                                        If UCase(myAttachmentFile).Contains(".TIF") Then
+                                            WriteToLogFile("Try to convert TIF to PDF")
+                                            myAttachmentFile = TIF2PDF.i(myAttachmentFile)
+
+                                        End If
+                                        'fill arraylist with attachment files for merging
+                                        myAttachmentfiles.Add(myAttachmentFile)
+
+                                    End If
 
 
                                     'create mail index file in import folder
@@ -708,7 +715,8 @@ Public Class Service1
         'Check if we are going to import between two times like 19.00 and 07.00
         If ImportBetweenEmail = "1" Then 'yes we can import between
             WriteToLogFile("ImportBetween = 1, check if time is between")
-            If Now.TimeOfDay > ImportBetweenStartEmail.TimeOfDay And Now.TimeOfDay < ImportBetweenEndEmail.TimeOfDay Then
+            If (Now.TimeOfDay > ImportBetweenStartEmail.TimeOfDay And Now.TimeOfDay < ImportBetweenEndEmail.TimeOfDay) Or
+                (ImportBetweenStartEmail.TimeOfDay > ImportBetweenEndEmail.TimeOfDay And (Now.TimeOfDay > ImportBetweenStartEmail.TimeOfDay Or Now.TimeOfDay < ImportBetweenEndEmail.TimeOfDay)) Then
                 WriteToLogFile("Time is: " & Now.TimeOfDay.ToString)
                 WriteToLogFile("Import is between " & ImportBetweenStartEmail.TimeOfDay.ToString & " and " & ImportBetweenEndEmail.TimeOfDay.ToString & " Continue import")
             Else
