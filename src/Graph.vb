@@ -18,7 +18,13 @@ Public Class Graph
         Dim clientId = Globals.eMailUsername
         Dim clientSecret = Globals.eMailPassword
         Dim tokenCredential = New ClientSecretCredential(tenantId, clientId, clientSecret)
-        Globals.GraphServiceClient = New GraphServiceClient(New AzureIdentityAuthenticationProvider(tokenCredential))
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Globals.GraphServiceClient = New GraphServiceClient(New AzureIdentityAuthenticationProvider(tokenCredential))
+        Else
+            ' Graph's handler for .NET Framework calls winhttp.dll, which only Windows has: elsewhere
+            ' its handler chain ends in the framework's own HttpClientHandler.
+            Globals.GraphServiceClient = New GraphServiceClient(GraphClientFactory.Create(finalHandler:=New Net.Http.HttpClientHandler()), New AzureIdentityAuthenticationProvider(tokenCredential))
+        End If
 
 
         Return Globals.GraphServiceClient
@@ -232,7 +238,6 @@ Public Class Graph
 
                     Catch ex As Exception
                         WriteToLogFile("ERROR:" & ex.Message)
-                        ReadyForNextRow = "1"
                     End Try
 
 

@@ -10,7 +10,7 @@ Namespace Global.System.Data.OleDb
 
         Public Sub New(connectionString As String)
             Dim settings As New Common.DbConnectionStringBuilder With {.ConnectionString = connectionString}
-            Connection = New SqliteConnection("Mode=ReadWrite;Data Source=" & CStr(settings("Data Source")).Replace("\"c, IO.Path.DirectorySeparatorChar))
+            Connection = New SqliteConnection("Mode=ReadWrite;Pooling=False;Data Source=" & CStr(settings("Data Source")).Replace("\"c, IO.Path.DirectorySeparatorChar))
         End Sub
 
         Public Sub Open()

@@ -43,11 +43,13 @@ Module TestEnv
 
     ''' <summary>Empties the test folder, the mailboxes, the Graph folders and what SMTP received.</summary>
     Sub Reset()
-        For Each folder In {Root.TrimEnd("/"c), Servers & "graph", Servers & "smtp/new"}.Concat(Directory.GetDirectories(Servers & "mail"))
+        For Each folder In {Root.TrimEnd("/"c), Servers & "graph"}.Concat(Directory.GetDirectories(Servers & "mail"))
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Next
+        For Each reply In Directory.GetFiles(Servers & "smtp/new")
+            File.Delete(reply)
+        Next
         Directory.CreateDirectory(Root & "files")
-        Directory.CreateDirectory(Servers & "smtp/new")
         Globals.LoggingToFile = "1"
         Globals.EnableAutoReply = "0"
         Globals.AcceptSelfSigned = "1"
@@ -58,7 +60,7 @@ Module TestEnv
     ''' <summary>Writes Batch.mdb from the schema with one row a profile: name, value, name, value...</summary>
     Sub WriteProfiles(ParamArray profiles()() As Object)
         File.Delete(Root & "Batch.mdb")
-        Using db As New SqliteConnection("Data Source=" & Root & "Batch.mdb")
+        Using db As New SqliteConnection("Pooling=False;Data Source=" & Root & "Batch.mdb")
             db.Open()
             Using schema As SqliteCommand = db.CreateCommand()
                 schema.CommandText = File.ReadAllText(RepoFile("setup/eMail.sql"))

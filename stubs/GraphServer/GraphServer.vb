@@ -20,7 +20,8 @@ Module GraphServer
         Root = args(0)
         Secret = args(1)
         Dim listener As New HttpListener()
-        listener.Prefixes.Add("https://*:443/")
+        listener.Prefixes.Add("https://login.microsoftonline.com:443/")
+        listener.Prefixes.Add("https://graph.microsoft.com:443/")
         listener.Start()
         Do
             Dim context As HttpListenerContext = listener.GetContext()
@@ -38,7 +39,11 @@ Module GraphServer
     Private Sub Answer(request As HttpListenerRequest, response As HttpListenerResponse)
         Dim body As String = New StreamReader(request.InputStream).ReadToEnd()
         If request.Url.Host = "login.microsoftonline.com" Then
-            If request.Url.AbsolutePath.EndsWith("/oauth2/v2.0/token") AndAlso Web.HttpUtility.ParseQueryString(body)("client_secret") = Secret Then
+            If request.Url.AbsolutePath = "/common/discovery/instance" Then
+                'the sign-in asks first which hosts serve this cloud: this one
+                Dim cloud As New Dictionary(Of String, Object) From {{"preferred_network", "login.microsoftonline.com"}, {"preferred_cache", "login.microsoftonline.com"}, {"aliases", {"login.microsoftonline.com"}}}
+                Send(response, 200, New Dictionary(Of String, Object) From {{"api-version", "1.1"}, {"tenant_discovery_endpoint", "https://login.microsoftonline.com/common/v2.0/.well-known/openid-configuration"}, {"metadata", {cloud}}})
+            ElseIf request.Url.AbsolutePath.EndsWith("/oauth2/v2.0/token") AndAlso Web.HttpUtility.ParseQueryString(body)("client_secret") = Secret Then
                 Dim token As String = Guid.NewGuid().ToString()
                 Tokens.Add(token)
                 Send(response, 200, New Dictionary(Of String, Object) From {{"token_type", "Bearer"}, {"expires_in", 3600}, {"access_token", token}})
@@ -71,10 +76,10 @@ Module GraphServer
                     Dim parts = MimeMessage.Load(mailFile).Attachments.OfType(Of MimePart)()
                     Send(response, 200, New Dictionary(Of String, Object) From {{"value", parts.Select(AddressOf Attachment).ToList()}})
                 Case "PATCH"
-                    If CBool(Json.Deserialize(Of Dictionary(Of String, Object))(body)("isRead")) Then File.WriteAllText(readMark, "") Else File.Delete(readMark)
+                    If CBool(Field(body, "isRead")) Then File.WriteAllText(readMark, "") Else File.Delete(readMark)
                     Send(response, 200, Message(mailFile))
                 Case "POST/move"
-                    Dim target As String = Path.Combine(userFolder, CStr(Json.Deserialize(Of Dictionary(Of String, Object))(body)("destinationId")))
+                    Dim target As String = Path.Combine(userFolder, CStr(Field(body, "destinationId")))
                     Directory.CreateDirectory(target)
                     If File.Exists(readMark) Then File.Move(readMark, Path.Combine(target, Path.GetFileName(readMark)))
                     File.Move(mailFile, Path.Combine(target, Path.GetFileName(mailFile)))
@@ -88,6 +93,11 @@ Module GraphServer
             End Select
         End If
     End Sub
+
+    ''' <summary>A field of a JSON body, its name in any case, as Graph reads them.</summary>
+    Private Function Field(body As String, name As String) As Object
+        Return Json.Deserialize(Of Dictionary(Of String, Object))(body).First(Function(f) f.Key.Equals(name, StringComparison.OrdinalIgnoreCase)).Value
+    End Function
 
     Private Function Message(mailFile As String) As Dictionary(Of String, Object)
         Dim mail As MimeMessage = MimeMessage.Load(mailFile)

@@ -68,22 +68,30 @@ Namespace Limilabs.Client.POP3
     ''' <summary>Deletes take effect when the session is closed.</summary>
     Public Class Pop3
         Inherits ClientBase(Of Pop3Client)
+        Private Uids As IList(Of String)
 
         Public Sub New()
             MyBase.New(New Pop3Client(Limilabs.Mail.Log.Logger))
         End Sub
 
         Public Function GetAll() As List(Of String)
-            Return Client.GetMessageUids().ToList()
+            Uids = Client.GetMessageUids()
+            Return Uids.ToList()
         End Function
 
         Public Function GetMessageByUID(uid As String) As Byte()
-            Return ReadAll(Client.GetStream(Client.GetMessageUids().IndexOf(uid)))
+            Return ReadAll(Client.GetStream(Index(uid)))
         End Function
 
         Public Sub DeleteMessageByUID(uid As String)
-            Client.DeleteMessage(Client.GetMessageUids().IndexOf(uid))
+            Client.DeleteMessage(Index(uid))
         End Sub
+
+        ''' <summary>A message keeps its number for the session, deleted ones too.</summary>
+        Private Function Index(uid As String) As Integer
+            If Uids Is Nothing Then GetAll()
+            Return Uids.IndexOf(uid)
+        End Function
     End Class
 End Namespace
 
