@@ -278,7 +278,7 @@ Public Class Graph
                                 Globals.GraphServiceClient.Users(Globals.SharedMailboxEmail).Messages(oldMail.Id).DeleteAsync().Wait()
                             Else
 
-                                WriteToLogFile("Do NOT delete old backupfile with subject:" & oldMail.Subject & "Email Date: " & oldMail.createdDateTime & " > " & Now.AddDays(-Globals.eMailDelOldBackupDays))
+                                WriteToLogFile("Do NOT delete old backupfile with subject:" & oldMail.Subject & "Email Date: " & oldMail.createdDateTime.ToString & " > " & Now.AddDays(-Globals.eMailDelOldBackupDays))
                             End If
 
                         Next

@@ -22,8 +22,13 @@ Public Class EwsGraphTests
         Directory.CreateDirectory(inbox)
         Mail("a@example.com", "One", "one.pdf").WriteTo(inbox & "m1.eml")
         Mail("b@example.com", "Two", "two.pdf").WriteTo(inbox & "m2.eml")
+        'in the move-to folder, a recent mail listed first and one older than DelOldBackupDays
+        Directory.CreateDirectory(Servers & "graph/import@localhost/done")
+        Mail("c@example.com", "Recent").WriteTo(Servers & "graph/import@localhost/done/m0.eml")
+        Mail("c@example.com", "Old").WriteTo(Servers & "graph/import@localhost/done/old.eml")
+        File.SetLastWriteTime(Servers & "graph/import@localhost/done/old.eml", Now.AddDays(-31))
         WriteProfiles({"SRVtype", "Graph", "MailServer", "3f6d1c57-2b8e-4c1a-9d0e-5a7b8c9d0e1f", "UserName", "eMailService", "Password", secret,
-                       "SharedMailboxEmail", "import@localhost", "InboxFolderID", "inbox", "MoveToFolderID", "done", "DelMove", True, "FileType", "PDF"})
+                       "SharedMailboxEmail", "import@localhost", "InboxFolderID", "inbox", "MoveToFolderID", "done", "DelMove", True, "FileType", "PDF", "DelOldBackupFiles", True, "DelOldBackupDays", 30})
         Service.StartDownload()
         Return inbox
     End Function
@@ -35,6 +40,7 @@ Public Class EwsGraphTests
         Assert.Single(Files("files", "*two.pdf"))
         Assert.Empty(Directory.GetFiles(inbox))
         Assert.Equal(2, Directory.GetFiles(Servers & "graph/import@localhost/done", "*.read").Length)
+        Assert.Equal({"m0.eml", "m1.eml", "m2.eml"}, Directory.GetFiles(Servers & "graph/import@localhost/done", "*.eml").Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
     End Sub
 
     <Fact>

@@ -24,6 +24,7 @@ Public Class StartTests
 
         Assert.Single(Files("files", "*invoice.pdf"))
         Assert.Empty(Files("files", "*notes.zip"))
+        Assert.Equal(0, Mailbox("INBOX", Function(f) f.Count))
         Dim log As String = LogText()
         Assert.Contains("email service is started", log)
         Assert.Contains("email profile is disabled, not imported", log)
