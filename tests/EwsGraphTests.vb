@@ -3,6 +3,8 @@ Imports MailKit.Search
 Imports Xunit
 
 Public Class EwsGraphTests
+    Inherits ServiceTests
+
     <Fact>
     Sub EwsProfileImportsAndLeavesTheMailReadInTheMoveToFolder()
         Reset()

@@ -3,6 +3,8 @@ Imports MailKit
 Imports Xunit
 
 Public Class ImapTests
+    Inherits ServiceTests
+
     <Fact>
     Sub ImapProfileSavesAttachmentsBacksUpMovesAndTraces()
         Reset()

@@ -2,6 +2,8 @@ Imports PdfSharp.Pdf.IO
 Imports Xunit
 
 Public Class PdfTests
+    Inherits ServiceTests
+
     Private Shared Function PageText(pdfFile As String, page As Integer) As String
         Dim pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", "-f " & page & " -l " & page & " " & pdfFile & " -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Return pdftotext.StandardOutput.ReadToEnd()

@@ -3,6 +3,8 @@ Imports MimeKit
 Imports Xunit
 
 Public Class ReplyTests
+    Inherits ServiceTests
+
     <Fact>
     Sub SuccessTemplateAndFailureRepliesReachTheSenders()
         Reset()

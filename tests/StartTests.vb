@@ -2,6 +2,8 @@ Imports System.IO
 Imports Xunit
 
 Public Class StartTests
+    Inherits ServiceTests
+
     <Fact>
     Sub ServiceStartsImportsOnItsFirstTickSkipsDisabledProfilesAndStops()
         Reset()

@@ -2,7 +2,6 @@ Imports System.IO
 Imports MailKit
 Imports MailKit.Net.Imap
 Imports Microsoft.Data.Sqlite
-Imports Microsoft.Win32
 Imports MimeKit
 Imports PdfSharp.Pdf
 Imports Xunit
@@ -16,36 +15,35 @@ Imports Xunit
 Module TestEnv
     Public Const Root As String = "/tmp/emailservice-test/"
     Public Const Servers As String = "/tmp/emailservice-ci/"
-    Public Const Key As String = "HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\"
     Public ReadOnly Service As Service1
 
     Sub New()
-        'the registry first: Globals reads it once, when first touched
-        Dim settings As New Dictionary(Of String, String) From {
-            {"WorkingFolder", Root}, {"e-MailSyncTime", "1000"}, {"LoggingToFile", "1"}, {"LogPath", Root & "log/"},
-            {"UseMDBPassword", "0"}, {"AcceptSelfSigned", "1"}, {"BackUpeMailOnDisk", "1"}, {"BackUpeMailPath", Root & "backup/"},
-            {"BackUpeMailDeleteAfter", "30"}, {"SaveUnknownAttachment", "1"}, {"SaveUnknownAttachmentPath", Root & "unknown/"},
-            {"CreateIndexFile", "1"}, {"DelChar", ";"}, {"EnableAutoReply", "0"}, {"AutoReplySuccess", "Imported."},
-            {"AutoReplyFailure", "Not imported."}, {"OutgoingSMTPsrv", "localhost"}, {"OutgoingSMTPport", "2525"},
-            {"OutgoingSMTPfromAddress", "import@localhost"}, {"ImportBetweenEmail", "0"}}
-        For Each setting In settings
-            Registry.SetValue(Key & "Configuration", setting.Key, setting.Value)
-        Next
-        Registry.SetValue(Key & "Configuration\BatchQueue", "WatchFolder", Root & "watch/")
-        Registry.SetValue(Key & "email", "EWSversion", "Exchange2013_SP1")
-        Registry.SetValue(Key & "email", "BypassSLL", "1")
-        For Each subKey In {"Configuration", "Configuration\BatchQueue", "email"}
-            Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Auto Import - Folder\" & subKey, True).Flush()
-        Next
+        'the registry first, as the files of Mono's registry: Globals reads it once, when first touched
+        WriteKey("configuration", {"WorkingFolder", Root, "e-MailSyncTime", "1000", "LoggingToFile", "1", "LogPath", Root & "log/",
+            "UseMDBPassword", "0", "AcceptSelfSigned", "1", "BackUpeMailOnDisk", "1", "BackUpeMailPath", Root & "backup/",
+            "BackUpeMailDeleteAfter", "30", "SaveUnknownAttachment", "1", "SaveUnknownAttachmentPath", Root & "unknown/",
+            "CreateIndexFile", "1", "DelChar", ";", "EnableAutoReply", "0", "AutoReplySuccess", "Imported.",
+            "AutoReplyFailure", "Not imported.", "OutgoingSMTPsrv", "localhost", "OutgoingSMTPport", "2525",
+            "OutgoingSMTPfromAddress", "import@localhost", "ImportBetweenEmail", "0"})
+        WriteKey("configuration/batchqueue", {"WatchFolder", Root & "watch/"})
+        WriteKey("email", {"EWSversion", "Exchange2013_SP1", "BypassSLL", "1"})
         Service = New Service1()
-        Service.Timer1.Stop()
+    End Sub
+
+    Private Sub WriteKey(subKey As String, values() As String)
+        Dim folder As String = "/etc/mono/registry/LocalMachine/software/wow6432node/auto import - folder/" & subKey
+        Directory.CreateDirectory(folder)
+        Dim pairs = Enumerable.Range(0, values.Length \ 2).Select(Function(i) New XElement("value", New XAttribute("name", values(2 * i)), New XAttribute("type", "string"), values(2 * i + 1)))
+        Call New XElement("values", pairs).Save(folder & "/values.xml")
     End Sub
 
     ''' <summary>Empties the test folder, the mailboxes, the Graph folders and what SMTP received.</summary>
     Sub Reset()
-        For Each folder In {Root.TrimEnd("/"c), Servers & "graph"}.Concat(Directory.GetDirectories(Servers & "mail"))
+        For Each folder In {Root.TrimEnd("/"c), Servers & "graph"}
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Next
+        'MONO_IOMAP would read the backslash of "import\shared" as a separator
+        Process.Start("find", Servers & "mail -mindepth 1 -delete").WaitForExit()
         For Each reply In Directory.GetFiles(Servers & "smtp/new")
             File.Delete(reply)
         Next
@@ -139,3 +137,13 @@ Module TestEnv
         Return String.Concat(Files("log").Select(AddressOf File.ReadAllText))
     End Function
 End Module
+
+''' <summary>
+''' The base of the test classes: its constructor has the registry written before a test method
+''' runs, as Mono reads Globals, and so the registry, when it compiles a method that touches Globals.
+''' </summary>
+Public MustInherit Class ServiceTests
+    Protected Sub New()
+        Service.Timer1.Stop()
+    End Sub
+End Class

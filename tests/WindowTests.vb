@@ -3,6 +3,8 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class WindowTests
+    Inherits ServiceTests
+
     <Fact>
     Sub TickImportsOnlyInsideTheWindowOvernightToo()
         Reset()
