@@ -1,5 +1,6 @@
 Imports System.IO
 Imports MailKit.Search
+Imports PdfSharp.Pdf.IO
 Imports Xunit
 
 Public Class EwsGraphTests
@@ -30,7 +31,8 @@ Public Class EwsGraphTests
         Mail("c@example.com", "Old").WriteTo(Servers & "graph/import@localhost/done/old.eml")
         File.SetLastWriteTime(Servers & "graph/import@localhost/done/old.eml", Now.AddDays(-31))
         WriteProfiles({"SRVtype", "Graph", "MailServer", "3f6d1c57-2b8e-4c1a-9d0e-5a7b8c9d0e1f", "UserName", "eMailService", "Password", secret,
-                       "SharedMailboxEmail", "import@localhost", "InboxFolderID", "inbox", "MoveToFolderID", "done", "DelMove", True, "FileType", "PDF", "DelOldBackupFiles", True, "DelOldBackupDays", 30})
+                       "SharedMailboxEmail", "import@localhost", "InboxFolderID", "inbox", "MoveToFolderID", "done", "DelMove", True, "FileType", "PDF", "DelOldBackupFiles", True, "DelOldBackupDays", 30,
+                       "DownloadOption", "email and attachments in one file (email first page)"})
         Service.StartDownload()
         Return inbox
     End Function
@@ -38,8 +40,8 @@ Public Class EwsGraphTests
     <Fact>
     Sub GraphProfileImportsMarksReadAndMoves()
         Dim inbox As String = GraphImport(File.ReadAllText(Servers & "graph.secret").Trim())
-        Assert.Single(Files("files", "*one.pdf"))
-        Assert.Single(Files("files", "*two.pdf"))
+        'each mail merged with its attachment, the mail first
+        Assert.Equal({2, 2}, Files("files", "*.pdf").Select(Function(f) PdfReader.Open(f, PdfDocumentOpenMode.Import).PageCount))
         Assert.Empty(Directory.GetFiles(inbox))
         Assert.Equal(2, Directory.GetFiles(Servers & "graph/import@localhost/done", "*.read").Length)
         Assert.Equal({"m0.eml", "m1.eml", "m2.eml"}, Directory.GetFiles(Servers & "graph/import@localhost/done", "*.eml").Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
