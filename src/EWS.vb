@@ -46,7 +46,8 @@ Public Class EWS
             For Each thisMail As EmailMessage In mailmessages.Items
                 thisMail.Load(New PropertySet(BasePropertySet.FirstClassProperties, ItemSchema.MimeContent))
                 Dim remark As New ArrayList
-                MailUID = thisMail.Id.UniqueId
+                'an EWS id is base64, and its "/" or "+" would break the body PDF's file name
+                MailUID = Graph.RemoveUnwantedChar(thisMail.Id.UniqueId)
 
                 If thisMail.Subject = Nothing Then
                     OutgoingSMTPsubject = "Nothing"
@@ -86,6 +87,8 @@ Public Class EWS
                         EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                     Catch ex As Exception
                         WriteToLogFile("ERROR: " & ex.Message)
+                        'without the mail as PDF the mail stays on the server
+                        Continue For
                     End Try
                 End If
 
@@ -170,7 +173,16 @@ Public Class EWS
                 'this runs once a day
                 If DelBackupFilesDateTime = Nothing Or DelBackupFilesDateTime < Now.Date Then
                     WriteToLogFile("Delete from backup folder: " & emailMoveToFolderID)
-                    For Each oldMail As Item In service.FindItems(New FolderId(emailMoveToFolderID), New ItemView(1000)).Items
+                    'every page is read before any mail is deleted, as a deletion moves the next pages
+                    Dim view As New ItemView(1000)
+                    Dim oldMails As FindItemsResults(Of Item) = service.FindItems(New FolderId(emailMoveToFolderID), view)
+                    Dim oldMailList As New List(Of Item)(oldMails.Items)
+                    Do While oldMails.MoreAvailable
+                        view.Offset = oldMails.NextPageOffset
+                        oldMails = service.FindItems(New FolderId(emailMoveToFolderID), view)
+                        oldMailList.AddRange(oldMails.Items)
+                    Loop
+                    For Each oldMail As Item In oldMailList
                         If oldMail.DateTimeCreated < Now.AddDays(-eMailDelOldBackupDays) Then
                             WriteToLogFile("Delete old backupfile with subject:" & oldMail.Subject)
                             oldMail.Delete(DeleteMode.HardDelete)

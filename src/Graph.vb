@@ -76,6 +76,7 @@ Public Class Graph
 
 
                 For Each thisMail In mailmessages.Value
+                    remark.Clear()
 
                     ' A message with no subject is logged and replied to with the literal subject
                     ' "Nothing".
@@ -119,6 +120,7 @@ Public Class Graph
                             Using outputFileStream As FileStream = New FileStream(BackupEMailName, FileMode.Create)
                                 DownloadedEmlSream.CopyTo(outputFileStream)
                             End Using
+                            DownloadedEmlSream.Dispose()
                             WriteToLogFile("Backup email to disk")
                         Catch ex As Exception
                             WriteToLogFile("ERROR:" & ex.Message)
@@ -136,9 +138,12 @@ Public Class Graph
                             Using outputFileStream As FileStream = New FileStream(Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder & "\mail.eml", FileMode.Create)
                                 ConvertEmlStream.CopyTo(outputFileStream)
                             End Using
+                            ConvertEmlStream.Dispose()
                             EML2pdf(Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder & "\mail.eml", Globals.WorkingFolder & "\TMP\" & Globals.TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR:" & ex.Message)
+                            ' Without the mail as PDF the mail stays on the server.
+                            Continue For
                         End Try
                     End If
 
@@ -268,7 +273,13 @@ Public Class Graph
                     If Globals.DelBackupFilesDateTime = Nothing Or Globals.DelBackupFilesDateTime < Now.Date Then
                         WriteToLogFile("Delete from backup folder: " & Globals.emailDeleteMoveBox)
                         Dim oldMails As Object = Globals.GraphServiceClient.Users(Globals.SharedMailboxEmail).MailFolders(DestinationFolderId).Messages.GetAsync().Result
-                        For Each oldMail In oldMails.Value
+                        ' Every page is read before any mail is deleted, as a deletion moves the next pages.
+                        Dim oldMailList As List(Of Message) = oldMails.Value
+                        Do Until oldMails.OdataNextLink Is Nothing
+                            oldMails = Globals.GraphServiceClient.Users(Globals.SharedMailboxEmail).MailFolders(DestinationFolderId).Messages.WithUrl(oldMails.OdataNextLink).GetAsync().Result
+                            oldMailList.AddRange(oldMails.Value)
+                        Loop
+                        For Each oldMail In oldMailList
 
                             ' With eMailDelOldBackupDays = 30, a message created more than 30 days
                             ' before now is deleted and newer ones are kept.

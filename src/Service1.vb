@@ -148,6 +148,7 @@ Public Class Service1
             myLog.WriteEntry(ex.Message, EventLogEntryType.Error, 8002)
 
             WriteToLogFile("ERROR: " & ex.Message)
+            If cnJetcms IsNot Nothing Then cnJetcms.Dispose()
             CheckStartOK = "1"
         End Try
 
@@ -159,11 +160,13 @@ Public Class Service1
 
     Sub POP3download()
         Dim myAttachmentfiles As New ArrayList
+        Dim emailTraceListener As MyListener = Nothing
 
 
         If LoggingForemail = "1" Then
             Limilabs.Mail.Log.Enabled = True
-            Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log"))
+            emailTraceListener = New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log")
+            Trace.Listeners.Add(emailTraceListener)
             Trace.AutoFlush = True
         End If
         Try
@@ -211,7 +214,7 @@ Public Class Service1
                     WriteToLogFile("Subject: " & OutgoingSMTPsubject)
 
                     OutgoingSMTPbody = eml.GetBodyAsText()
-                    OutgoingSMTPsentdate = eml.Date.Value
+                    OutgoingSMTPsentdate = eml.Date.ToString
                     WriteToLogFile("Sent: " & OutgoingSMTPsentdate)
 
                     AttacmentFileCount = eml.Attachments.Count
@@ -258,6 +261,8 @@ Public Class Service1
                             Dim output = EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & ex.Message)
+                            'without the mail as PDF the mail stays on the server
+                            Continue For
                         End Try
 
                     End If
@@ -382,6 +387,7 @@ Public Class Service1
             WriteToLogFile("ERROR: " & ex.Message)
 
         End Try
+        If emailTraceListener IsNot Nothing Then Trace.Listeners.Remove(emailTraceListener)
         WriteToLogFile("Call delete old files")
         DeleteOldFiles()
 
@@ -389,10 +395,12 @@ Public Class Service1
 
     Sub iMAPdownload()
         Dim myAttachmentfiles As New ArrayList
+        Dim emailTraceListener As MyListener = Nothing
 
         If LoggingForemail = "1" Then
             Limilabs.Mail.Log.Enabled = True
-            Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log"))
+            emailTraceListener = New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log")
+            Trace.Listeners.Add(emailTraceListener)
             Trace.AutoFlush = True
         End If
 
@@ -478,7 +486,7 @@ Public Class Service1
 
                     OutgoingSMTPbody = eml.GetBodyAsText()
 
-                    OutgoingSMTPsentdate = eml.Date.Value
+                    OutgoingSMTPsentdate = eml.Date.ToString
                     WriteToLogFile("Sent: " & OutgoingSMTPsentdate)
 
                     AttacmentFileCount = eml.Attachments.Count
@@ -524,6 +532,8 @@ Public Class Service1
                             Dim output = EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & ex.Message)
+                            'without the mail as PDF the mail stays on the server
+                            Continue For
                         End Try
 
                     End If
@@ -692,6 +702,7 @@ Public Class Service1
 
             WriteToLogFile("ERROR: " & ex.Message)
         End Try
+        If emailTraceListener IsNot Nothing Then Trace.Listeners.Remove(emailTraceListener)
         WriteToLogFile("Call deleteOldFiles")
         DeleteOldFiles()
 

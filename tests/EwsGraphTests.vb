@@ -25,11 +25,13 @@ Public Class EwsGraphTests
         Directory.CreateDirectory(inbox)
         Mail("a@example.com", "One", "one.pdf").WriteTo(inbox & "m1.eml")
         Mail("b@example.com", "Two", "two.pdf").WriteTo(inbox & "m2.eml")
-        'in the move-to folder, a recent mail listed first and one older than DelOldBackupDays
+        'in the move-to folder, ten recent mails listed first, and one older than DelOldBackupDays on the next page
         Directory.CreateDirectory(Servers & "graph/import@localhost/done")
-        Mail("c@example.com", "Recent").WriteTo(Servers & "graph/import@localhost/done/m0.eml")
         Mail("c@example.com", "Old").WriteTo(Servers & "graph/import@localhost/done/old.eml")
         File.SetLastWriteTime(Servers & "graph/import@localhost/done/old.eml", Now.AddDays(-31))
+        For i As Integer = 0 To 9
+            Mail("c@example.com", "Recent").WriteTo(Servers & "graph/import@localhost/done/r" & i & ".eml")
+        Next
         WriteProfiles({"SRVtype", "Graph", "MailServer", "3f6d1c57-2b8e-4c1a-9d0e-5a7b8c9d0e1f", "UserName", "eMailService", "Password", secret,
                        "SharedMailboxEmail", "import@localhost", "InboxFolderID", "inbox", "MoveToFolderID", "done", "DelMove", True, "FileType", "PDF", "DelOldBackupFiles", True, "DelOldBackupDays", 30,
                        "DownloadOption", "email and attachments in one file (email first page)"})
@@ -44,7 +46,7 @@ Public Class EwsGraphTests
         Assert.Equal({2, 2}, Files("files", "*.pdf").Select(Function(f) PdfReader.Open(f, PdfDocumentOpenMode.Import).PageCount))
         Assert.Empty(Directory.GetFiles(inbox))
         Assert.Equal(2, Directory.GetFiles(Servers & "graph/import@localhost/done", "*.read").Length)
-        Assert.Equal({"m0.eml", "m1.eml", "m2.eml"}, Directory.GetFiles(Servers & "graph/import@localhost/done", "*.eml").Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
+        Assert.Equal({"m1.eml", "m2.eml"}.Concat(Enumerable.Range(0, 10).Select(Function(i) "r" & i & ".eml")), Directory.GetFiles(Servers & "graph/import@localhost/done", "*.eml").Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
     End Sub
 
     <Fact>

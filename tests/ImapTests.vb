@@ -6,11 +6,14 @@ Public Class ImapTests
     Inherits ServiceTests
 
     <Fact>
-    Sub ImapProfileSavesAttachmentsBacksUpMovesAndTraces()
+    Sub ImapProfileSavesAttachmentsOfAnUndatedMailBacksUpMovesAndTracesEachRunOnce()
         Reset()
         Globals.LoggingForemail = "1"
         WriteProfiles({"SRVtype", "IMAP", "Port", 1143, "FileType", "PDF", "DelMove", True, "DeleteMoveBox", "Done"})
-        Deliver(Mail("sender@example.com", "Invoice", "invoice.pdf", "notes.zip"))
+        Dim undated = Mail("sender@example.com", "Invoice", "invoice.pdf", "notes.zip")
+        undated.Headers.Remove(MimeKit.HeaderId.Date)
+        Deliver(undated)
+        Service.StartDownload()
         Service.StartDownload()
 
         Assert.Single(Files("files", "*-*invoice.pdf"))
@@ -21,6 +24,7 @@ Public Class ImapTests
         Assert.Equal(1, Mailbox("Done", Function(f) f.Count))
         Dim trace As String = File.ReadAllText(Assert.Single(Files("log", "*iMAPTraceLog.log")))
         Assert.Contains("UID", trace)
+        Assert.Equal(2, Split(trace, "Connected to").Length - 1)
         Assert.DoesNotContain("import-pw", trace)
     End Sub
 

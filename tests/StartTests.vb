@@ -9,7 +9,9 @@ Public Class StartTests
         Reset()
         WriteProfiles({"ProfileName", "off", "Enabled", False, "SRVtype", "POP3", "Port", 1110},
                       {"ProfileName", "pop", "SRVtype", "POP3", "Port", 1995, "SSL", True})
-        Deliver(Mail("sender@example.com", "Invoice", "invoice.pdf", "notes.zip"))
+        Dim undated = Mail("sender@example.com", "Invoice", "invoice.pdf", "notes.zip")
+        undated.Headers.Remove(MimeKit.HeaderId.Date)
+        Deliver(undated)
         Dim lockFile As String = Root & "service.lock"
         Dim start As New ProcessStartInfo("mono-service", "-l:" & lockFile & " " & GetType(Service1).Assembly.Location) With {.UseShellExecute = False}
         start.EnvironmentVariables("MONO_IOMAP") = "all"

@@ -24,7 +24,7 @@ Module TestEnv
             "BackUpeMailDeleteAfter", "30", "SaveUnknownAttachment", "1", "SaveUnknownAttachmentPath", Root & "unknown/",
             "CreateIndexFile", "1", "DelChar", ";", "EnableAutoReply", "0", "AutoReplySuccess", "Imported.",
             "AutoReplyFailure", "Not imported.", "OutgoingSMTPsrv", "localhost", "OutgoingSMTPport", "2525",
-            "OutgoingSMTPfromAddress", "import@localhost", "ImportBetweenEmail", "0"})
+            "OutgoingSMTPfromAddress", "import@localhost", "ImportBetweenEmail", "0", "ReplyForward", "1"})
         WriteKey("configuration/batchqueue", {"WatchFolder", Root & "watch/"})
         WriteKey("email", {"EWSversion", "Exchange2013_SP1", "BypassSLL", "1"})
         Service = New Service1()

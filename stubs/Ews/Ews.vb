@@ -94,6 +94,7 @@ Namespace Microsoft.Exchange.WebServices.Data
 
     Public Class ItemView
         Friend ReadOnly PageSize As Integer
+        Public Property Offset As Integer
 
         Public Sub New(pageSize As Integer)
             Me.PageSize = pageSize
@@ -115,9 +116,13 @@ Namespace Microsoft.Exchange.WebServices.Data
 
     Public Class FindItemsResults(Of T)
         Public ReadOnly Property Items As List(Of T)
+        Public ReadOnly Property MoreAvailable As Boolean
+        Public ReadOnly Property NextPageOffset As Integer?
 
-        Friend Sub New(items As List(Of T))
+        Friend Sub New(items As List(Of T), nextPageOffset As Integer?)
             Me.Items = items
+            Me.MoreAvailable = nextPageOffset.HasValue
+            Me.NextPageOffset = nextPageOffset
         End Sub
     End Class
 
@@ -136,8 +141,10 @@ Namespace Microsoft.Exchange.WebServices.Data
 
         Public Function FindItems(folderId As FolderId, filter As SearchFilter, view As ItemView) As FindItemsResults(Of Item)
             Return Run(folderId, Function(client, folder)
-                                     Dim found = folder.Fetch(folder.Search(filter.Query).Take(view.PageSize).ToList(), MessageSummaryItems.UniqueId Or MessageSummaryItems.Envelope Or MessageSummaryItems.Flags Or MessageSummaryItems.InternalDate)
-                                     Return New FindItemsResults(Of Item)(found.Select(Function(s) CType(New EmailMessage(Me, folderId, s), Item)).ToList())
+                                     Dim all = folder.Search(filter.Query)
+                                     Dim found = folder.Fetch(all.Skip(view.Offset).Take(view.PageSize).ToList(), MessageSummaryItems.UniqueId Or MessageSummaryItems.Envelope Or MessageSummaryItems.Flags Or MessageSummaryItems.InternalDate)
+                                     Dim nextOffset As Integer? = If(view.Offset + view.PageSize < all.Count, view.Offset + view.PageSize, New Integer?)
+                                     Return New FindItemsResults(Of Item)(found.Select(Function(s) CType(New EmailMessage(Me, folderId, s), Item)).ToList(), nextOffset)
                                  End Function)
         End Function
 

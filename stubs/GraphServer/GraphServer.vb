@@ -62,10 +62,18 @@ Module GraphServer
         If Not route.Success Then
             Send(response, 404, Nothing)
         ElseIf route.Groups(2).Success Then
-            'the messages of a folder, with the isRead filter "isRead ne true" or "isRead ne false"
+            'the messages of a folder, newest first, with the isRead filter "isRead ne true" or "isRead ne false",
+            'in pages of $top (10 unless asked) from $skip, and a link to the next page while there is one
             Dim filter As Match = Regex.Match(If(request.QueryString("$filter"), ""), "isRead ne (\w+)", RegexOptions.IgnoreCase)
-            Dim files As IEnumerable(Of String) = Directory.GetFiles(Path.Combine(userFolder, route.Groups(2).Value), "*.eml").OrderBy(Function(f) f)
-            Send(response, 200, New Dictionary(Of String, Object) From {{"value", files.Select(AddressOf Message).Where(Function(m) Not filter.Success OrElse m("isRead") <> CBool(filter.Groups(1).Value)).ToList()}})
+            Dim files As IEnumerable(Of String) = Directory.GetFiles(Path.Combine(userFolder, route.Groups(2).Value), "*.eml").OrderByDescending(AddressOf File.GetLastWriteTimeUtc)
+            Dim messages = files.Select(AddressOf Message).Where(Function(m) Not filter.Success OrElse m("isRead") <> CBool(filter.Groups(1).Value)).ToList()
+            Dim skip As Integer = Val(request.QueryString("$skip"))
+            Dim top As Integer = If(request.QueryString("$top") Is Nothing, 10, Val(request.QueryString("$top")))
+            Dim page As New Dictionary(Of String, Object) From {{"value", messages.Skip(skip).Take(top).ToList()}}
+            Dim query = Web.HttpUtility.ParseQueryString(request.Url.Query)
+            query("$skip") = skip + top
+            If skip + top < messages.Count Then page("@odata.nextLink") = "https://graph.microsoft.com" & request.Url.AbsolutePath & "?" & query.ToString()
+            Send(response, 200, page)
         Else
             Dim mailFile As String = Directory.GetFiles(userFolder, route.Groups(3).Value & ".eml", SearchOption.AllDirectories).Single()
             Dim readMark As String = Path.ChangeExtension(mailFile, ".read")
