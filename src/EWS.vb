@@ -45,7 +45,7 @@ Public Class EWS
 
             For Each thisMail As EmailMessage In mailmessages.Items
                 thisMail.Load(New PropertySet(BasePropertySet.FirstClassProperties, ItemSchema.MimeContent))
-                Dim remark As New ArrayList
+                Dim myAttachmentfiles As New ArrayList
                 'an EWS id is base64, and its "/" or "+" would break the body PDF's file name
                 MailUID = Graph.RemoveUnwantedChar(thisMail.Id.UniqueId)
 
@@ -69,9 +69,9 @@ Public Class EWS
 
                 OutgoingSMTPbody = thisMail.Body.Text
 
-                Dim c As New AttachmentFiles()
-                c.FileNameHeader = "File Names"
-                c.FileStatusHeader = "Status"
+                Dim MyAttachmentFilelist As New AttachmentFiles()
+                MyAttachmentFilelist.FileNameHeader = "File Names"
+                MyAttachmentFilelist.FileStatusHeader = "Status"
 
                 If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then
                     My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)
@@ -112,10 +112,10 @@ Public Class EWS
                                 WriteToLogFile("Try to convert TIF to PDF")
                                 attachmentPath = TIF2PDF.i(attachmentPath)
                             End If
-                            remark.Add(attachmentPath)
+                            myAttachmentfiles.Add(attachmentPath)
                         End If
                         CreateMailIndexFile(attachmentPath)
-                        c.Items.Add(New AttachmentItem(EWSattachment.Name, AttachmentFileStatusOK))
+                        MyAttachmentFilelist.Items.Add(New AttachmentItem(EWSattachment.Name, AttachmentFileStatusOK))
                     Else
                         If SaveUnknownAttachment = "1" Then
                             Dim unknownAttachmentPath As String = SaveUnknownAttachmentPath & emailProfileName & "\" & UniqueGUID.myGUID() & Graph.RemoveUnwantedChar(EWSattachment.Name)
@@ -123,7 +123,7 @@ Public Class EWS
                             My.Computer.FileSystem.CreateDirectory(SaveUnknownAttachmentPath & emailProfileName)
                             File.WriteAllBytes(unknownAttachmentPath, EWSattachment.Content)
                         End If
-                        c.Items.Add(New AttachmentItem(EWSattachment.Name, AttachmentFileStatusNG))
+                        MyAttachmentFilelist.Items.Add(New AttachmentItem(EWSattachment.Name, AttachmentFileStatusNG))
                     End If
                     WriteToLogFile("Get next attachment")
                 Next
@@ -132,12 +132,12 @@ Public Class EWS
                     WriteToLogFile("Downloadoption = " & DownloadOption)
                 Else
                     If DownloadOption = "email and attachments in one file (email first page)" Then
-                        remark.Insert(0, eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
+                        myAttachmentfiles.Insert(0, eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
                     End If
                     If DownloadOption = "email and attachments in one file (email last page)" Then
-                        remark.Insert(remark.Count, eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
+                        myAttachmentfiles.Insert(myAttachmentfiles.Count, eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
                     End If
-                    MoveMerge(DownloadOption, remark.ToArray(GetType(String)))
+                    MoveMerge(DownloadOption, myAttachmentfiles.ToArray(GetType(String)))
                 End If
 
                 WriteToLogFile("Set email to 'IsRead'")
@@ -155,7 +155,7 @@ Public Class EWS
                 If EnableAutoReply = "1" Then
                     WriteToLogFile("Send an autoreply")
                     If AttacmentFileCount > 1 Then
-                        SendAutoReplyTemplate(c)
+                        SendAutoReplyTemplate(MyAttachmentFilelist)
                     Else
                         SendAutoReply()
                     End If

@@ -59,7 +59,7 @@ Public Class Graph
                 ReadyForNextRow = "1"
                 Exit Sub
             Else
-                Dim remark = New ArrayList
+                Dim myAttachmentfiles = New ArrayList
 
                 WriteToLogFile("Get all email from " & Globals.SharedMailboxEmail)
                 If Globals.eMailfilter = "Unseen" Then
@@ -76,7 +76,7 @@ Public Class Graph
 
 
                 For Each thisMail In mailmessages.Value
-                    remark.Clear()
+                    myAttachmentfiles.Clear()
 
                     ' A message with no subject is logged and replied to with the literal subject
                     ' "Nothing".
@@ -102,9 +102,9 @@ Public Class Graph
                     WriteToLogFile("Try to get bodytext")
                     Globals.OutgoingSMTPbody = thisMail.Body.Content
 
-                    Dim c As AttachmentFiles = New AttachmentFiles()
-                    c.FileNameHeader = "File Names"
-                    c.FileStatusHeader = "Status"
+                    Dim MyAttachmentFilelist As AttachmentFiles = New AttachmentFiles()
+                    MyAttachmentFilelist.FileNameHeader = "File Names"
+                    MyAttachmentFilelist.FileStatusHeader = "Status"
 
 
                     ' A missing registry value reads as Nothing, which does not equal "1", so no
@@ -181,11 +181,11 @@ Public Class Graph
                                 End If
                                 ' Paths are collected in attachment order, which is the order
                                 ' handed to the merge.
-                                remark.Add(attachmentPath)
+                                myAttachmentfiles.Add(attachmentPath)
                             End If
                             SharedSubs.CreateMailIndexFile(attachmentPath)
                             WriteToLogFile("Add files to list of OK attachments")
-                            c.Items.Add(New AttachmentItem(Graphattachment.Name, Globals.AttachmentFileStatusOK))
+                            MyAttachmentFilelist.Items.Add(New AttachmentItem(Graphattachment.Name, Globals.AttachmentFileStatusOK))
 
                         Else
                             If Globals.SaveUnknownAttachment = "1" Then
@@ -195,7 +195,7 @@ Public Class Graph
                                 System.IO.File.WriteAllBytes(unknownAttachmentPath, DirectCast(Graphattachment, FileAttachment).ContentBytes)
                             End If
                             WriteToLogFile("Try add " & Graphattachment.Name & " to NG attachments")
-                            c.Items.Add(New AttachmentItem(Graphattachment.Name, Globals.AttachmentFileStatusNG))
+                            MyAttachmentFilelist.Items.Add(New AttachmentItem(Graphattachment.Name, Globals.AttachmentFileStatusNG))
                         End If
 
                         WriteToLogFile("Get next attachment")
@@ -207,16 +207,16 @@ Public Class Graph
                     Else
                         If Globals.DownloadOption = "email and attachments in one file (email first page)" Then
                             ' The body PDF is put before all attachments.
-                            remark.Insert(0, Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
+                            myAttachmentfiles.Insert(0, Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
                         End If
                         If Globals.DownloadOption = "email and attachments in one file (email last page)" Then
                             ' The body PDF is put after all attachments.
-                            remark.Insert(remark.Count, Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
+                            myAttachmentfiles.Insert(myAttachmentfiles.Count, Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
                         End If
 
                         ' The paths are passed as a typed String array rather than the Object
                         ' array ArrayList gives by default.
-                        TMPmove_merge.MoveMerge(Globals.DownloadOption, remark.ToArray(GetType(String)))
+                        TMPmove_merge.MoveMerge(Globals.DownloadOption, myAttachmentfiles.ToArray(GetType(String)))
                     End If
 
                     WriteToLogFile("Set email to 'IsRead'")
@@ -249,7 +249,7 @@ Public Class Graph
                     If Globals.EnableAutoReply = "1" Then
                         WriteToLogFile("Send an autoreply")
                         If Globals.AttacmentFileCount > 1 Then
-                            SharedSubs.SendAutoReplyTemplate(c)
+                            SharedSubs.SendAutoReplyTemplate(MyAttachmentFilelist)
                         Else
                             SharedSubs.SendAutoReply()
                         End If
