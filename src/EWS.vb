@@ -110,7 +110,7 @@ Public Class EWS
                         If DownloadOption <> "Attachments only" Then
                             If UCase(attachmentPath).Contains(".TIF") Then
                                 WriteToLogFile("Try to convert TIF to PDF")
-                                attachmentPath = TIF2PDF.i(attachmentPath)
+                                attachmentPath = TIF2PDF.Convert(attachmentPath)
                             End If
                             myAttachmentfiles.Add(attachmentPath)
                         End If

@@ -177,7 +177,7 @@ Public Class Graph
                             If Globals.DownloadOption <> "Attachments only" Then
                                 If UCase(attachmentPath).Contains(".TIF") Then
                                     WriteToLogFile("Try to convert TIF to PDF")
-                                    attachmentPath = TIF2PDF.i(attachmentPath)
+                                    attachmentPath = TIF2PDF.Convert(attachmentPath)
                                 End If
                                 ' Paths are collected in attachment order, which is the order
                                 ' handed to the merge.

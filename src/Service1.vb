@@ -584,7 +584,7 @@ Public Class Service1
                                         'check if attachment is TIFF if so convert to PDF
                                         If UCase(myAttachmentFile).Contains(".TIF") Then
                                             WriteToLogFile("Try to convert TIF to PDF")
-                                            myAttachmentFile = TIF2PDF.i(myAttachmentFile)
+                                            myAttachmentFile = TIF2PDF.Convert(myAttachmentFile)
 
                                         End If
                                         'fill arraylist with attachment files for merging

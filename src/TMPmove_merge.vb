@@ -119,7 +119,7 @@ Public Class TIF2PDF
     ''' <summary>
     ''' Writes the PDF beside the TIF in its place, the TIF removed, and returns the PDF's path.
     ''' </summary>
-    Public Shared Function i(tifFile As String) As String
+    Public Shared Function Convert(tifFile As String) As String
         Dim pdfFile As String = Left(tifFile, InStrRev(tifFile, ".")) & "pdf"
         Using stream As New FileStream(tifFile, FileMode.Open), tif As Image = Image.FromStream(stream), document As New PdfDocument()
             For frame As Integer = 0 To tif.GetFrameCount(FrameDimension.Page) - 1
