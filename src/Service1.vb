@@ -258,7 +258,7 @@ Public Class Service1
 
                             WriteToLogFile("Save EML to disk for conversion")
 
-                            Dim output = EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
+                            EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & ex.Message)
                             'without the mail as PDF the mail stays on the server
@@ -529,7 +529,7 @@ Public Class Service1
                             File.WriteAllBytes(outPath, eml_bytes_convert)
 
 
-                            Dim output = EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
+                            EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & ex.Message)
                             'without the mail as PDF the mail stays on the server
@@ -709,8 +709,6 @@ Public Class Service1
     End Sub
 
     Private Sub ValidateCertificate(ByVal sender As Object, ByVal e As ServerCertificateValidateEventArgs)
-        Dim certData As String = e.Certificate.Subject
-
         If (e.SslPolicyErrors And Not (Net.Security.SslPolicyErrors.RemoteCertificateChainErrors Or
         Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch)) = 0 Then
             e.IsValid = True 'The error mask covers only error you want to ignore
